@@ -1,4 +1,5 @@
 using System;
+using Teldalor = System.Delegate;
 using System.Collections.Generic;
 using System.Threading;
 using log4net;
