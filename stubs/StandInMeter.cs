@@ -192,11 +192,11 @@ namespace StandIn
                     case 0x2B:
                         int count = Records(slot).Count;
                         // Glucose meters 4255, 4240 and 4230 sub-model D count one less than
-                        // they hold (0xFFFF when empty); other glucose meters one more once they
-                        // hold any.
+                        // they hold (0xFFFF when empty); other 4230s what they hold; other
+                        // glucose meters one more once they hold any.
                         if (type == "BG" && (project == "4255" || project == "4240" || (project == "4230" && subModel == 'D')))
                             count--;
-                        else if (type == "BG" && count > 0)
+                        else if (type == "BG" && project != "4230" && count > 0)
                             count++;
                         r[2] = (byte)count; r[3] = (byte)(count >> 8); r[4] = 0; r[5] = 0;
                         break;
