@@ -26,27 +26,26 @@ Partial Class UC_Step12
         'lb_Choice
         '
         Me.lb_Choice.AutoSize = True
-        Me.lb_Choice.Location = New System.Drawing.Point(8, 578)
+        Me.lb_Choice.Location = New System.Drawing.Point(8, 612)
         Me.lb_Choice.Name = "lb_Choice"
         Me.lb_Choice.Size = New System.Drawing.Size(0, 19)
         Me.lb_Choice.TabIndex = 1
         '
         'btn_Save
         '
-        Me.btn_Save.Location = New System.Drawing.Point(292, 604)
+        Me.btn_Save.Location = New System.Drawing.Point(292, 642)
         Me.btn_Save.Name = "btn_Save"
         Me.btn_Save.Size = New System.Drawing.Size(100, 30)
         Me.btn_Save.TabIndex = 2
         '
         'UC_Step12
         '
-        Me.AutoScaleDimensions = New System.Drawing.SizeF(9.0!, 18.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
         Me.Controls.Add(Me.lb_Choice)
         Me.Controls.Add(Me.btn_Save)
         Me.Font = New System.Drawing.Font("Arial", 9.75!)
         Me.Name = "UC_Step12"
-        Me.Size = New System.Drawing.Size(400, 640)
+        Me.Size = New System.Drawing.Size(400, 680)
         Me.ResumeLayout(False)
         Me.PerformLayout()
 

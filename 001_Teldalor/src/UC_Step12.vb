@@ -20,6 +20,8 @@ Public Class UC_Step12
 
         Meter = New UC_Meter(True, ForeColor, MODE)
         Meter.Location = New Point(3, 3)
+        ' The panel grows with the rows that it shows.
+        Meter.AutoSize = True
         Controls.Add(Meter)
         btn_Save.Text = MainForm.Default.rm.GetString("Save")
     End Sub
