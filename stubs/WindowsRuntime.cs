@@ -238,7 +238,6 @@ namespace Windows.Devices.Bluetooth.GenericAttributeProfile
     [Flags]
     public enum GattCharacteristicProperties : uint
     {
-        None = 0,
         WriteWithoutResponse = 4,
         Write = 8,
         Notify = 16
