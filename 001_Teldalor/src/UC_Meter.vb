@@ -179,8 +179,7 @@ Public Class UC_Meter
         cb_Conway.ValueMember = "Value"
         cb_Conway.DataSource = dt
 
-        ' getParameter saves the selected index, so "1" means the second row, which is wireless
-        ' (Value 2) when both rows are listed.
+        ' getParameter saves the row's Value less one, so "1" means wireless (Value 2).
         If PublicFunction.dr_Now_UserProfile("ConWay").ToString = "1" Then '無線
             cb_Conway.SelectedValue = 2
 
@@ -191,9 +190,10 @@ Public Class UC_Meter
             cb_Conway.SelectedValue = 1
             cb_Conway_select_Event()
         End If
-        Dim thisGraphics = CreateGraphics()
-        cb_Conway.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt, cb_Conway, thisGraphics)
-        CB_Meter.DropDownWidth = PublicFunction.getComboboxDropDownWidth_1(CB_Meter, thisGraphics)
+        Using thisGraphics = CreateGraphics()
+            cb_Conway.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt, cb_Conway, thisGraphics)
+            CB_Meter.DropDownWidth = PublicFunction.getComboboxDropDownWidth_1(CB_Meter, thisGraphics)
+        End Using
 
         PB_MeterPicture.BackgroundImageLayout = ImageLayout.Stretch
         bIsSetDataSource_Conway = False
@@ -298,8 +298,9 @@ Public Class UC_Meter
         cb_comport.SelectedValue = Last_BLE_MAC
         cb_comport_Selected()
 
-        Dim thisGraphics = CreateGraphics()
-        cb_comport.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt, cb_comport, thisGraphics)
+        Using thisGraphics = CreateGraphics()
+            cb_comport.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt, cb_comport, thisGraphics)
+        End Using
         bIsSetDataSource_Comport = False
     End Sub
 
@@ -311,8 +312,8 @@ Public Class UC_Meter
     End Sub
     Private Sub cb_comport_Selected()
 
-        ' Index 1 is the wireless row.
-        If cb_Conway.SelectedIndex = 1 Then
+        ' Value 2 is the wireless row.
+        If CInt(cb_Conway.SelectedValue) = 2 Then
             Dim B_MAC As String
             Try
                 B_MAC = cb_comport.SelectedValue.ToString()
@@ -368,7 +369,7 @@ Public Class UC_Meter
     End Sub
     Private Sub cb_Conway_select_Event()
         '20.06.18  Add
-        If cb_Conway.SelectedIndex = 1 Then '藍芽
+        If CInt(cb_Conway.SelectedValue) = 2 Then '藍芽
             LoadLocalComPoer_BLE(PublicFunction.dr_Now_UserProfile("MeterBLEMAC").ToString())
 
             ' SelectedValue is Nothing when the list is empty.
@@ -475,8 +476,9 @@ Public Class UC_Meter
             ' selection.
             cb_UserNo.SelectedValue = My.Settings.SUserNo
 
-            Dim thisGraphics = CreateGraphics()
-            cb_UserNo.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt, cb_UserNo, thisGraphics)
+            Using thisGraphics = CreateGraphics()
+                cb_UserNo.DropDownWidth = PublicFunction.getComboboxDropDownWidth(dt, cb_UserNo, thisGraphics)
+            End Using
 
         Else
             '單User型號
@@ -488,6 +490,7 @@ Public Class UC_Meter
             ' File named after the meter under image\ relative to the working directory. A missing
             ' or unreadable file leaves the picture blank on a coloured background.
             Dim path As String = "image\" + row("MeterName").ToString + ".jpg"
+            PB_MeterPicture.Image?.Dispose()
             PB_MeterPicture.Image = Image.FromFile(path)
         Catch ex As Exception
             PB_MeterPicture.Image = Nothing
@@ -528,10 +531,10 @@ Public Class UC_Meter
         End If
 
 
-        p.Rows.Add("ConWay", "'" & cb_Conway.SelectedIndex.ToString & "'")
+        p.Rows.Add("ConWay", "'" & (CInt(cb_Conway.SelectedValue) - 1).ToString & "'")
 
 
-        If cb_Conway.SelectedIndex = 0 Then '有线
+        If CInt(cb_Conway.SelectedValue) = 1 Then '有线
             ' MeterComPort is always "0". A chosen COM number or auto-link "0" is saved in
             ' MeterBLEMAC instead, e.g. COM12 saves "'12'".
             p.Rows.Add("MeterComPort", "0")

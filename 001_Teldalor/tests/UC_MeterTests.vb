@@ -93,6 +93,14 @@ Public Class UC_MeterTests
         panel.cb_comport.SelectedIndex = 2
         Assert.False(panel.lb_BLE_MAC.Visible)
         Assert.Equal("BG - Wireless 7", form.Step12.lb_Choice.Text)
+
+        ' Wireless as the only transfer: its row is the first, and it is saved as wireless.
+        GetDBData.Update("UPDATE SoftSetting SET ConWayShow = 2", New Dictionary(Of String, Object))
+        panel = Open()
+        panel.cb_Conway.SelectedIndex = 0
+        Assert.Equal(Mac, panel.lb_BLE_MAC.Text)
+        form.Step12.btn_Save.PerformClick()
+        Assert.Equal("1 " & Mac, Profile("ConWay") & " " & Profile("MeterBLEMAC"))
     End Sub
 
     <Fact>
