@@ -115,6 +115,9 @@ public class MeterTests
         Assert.Single(meter.GetCurrentUserAllRecord());
         Assert.Equal(2, meter.GetRecordAmount(MeterUserNo.User2));
         Assert.Contains("Systolic:130,Diastolic:84", meter.GetRecord(1, MeterUserNo.User2).ToString());
+
+        meter = Connect(MeterType.BG, "project = 4299 A\nusers = 2 1\n" + Glucose120 + "record = 2 6F302D0CB4001980\n");
+        Assert.Contains("Glucose:180", meter.GetAllRecord(MeterUserNo.User2).Single().ToString());
     }
 
     [Fact]
@@ -176,6 +179,9 @@ public class MeterTests
         Assert.Equal("High Invalid", Statuses(meter));
         meter = Connect(MeterType.BG, records);
         Assert.Equal("Normal Invalid", Statuses(meter));
+        // A combined meter's glucose of 255 is a reading like any other.
+        meter = Connect(MeterType.BGandBP, "record = 1 6F301E08FF001900\n");
+        Assert.Equal(BloodMeasuredStatus.Normal, ((BloodGlucose2in1)meter.GetCurrentUserAllRecord().Single()).MeasuredStatus);
     }
 
     static string Statuses(AbstractMeter meter)

@@ -19,8 +19,8 @@ namespace TeldaLor.BLE_PcLink.Meter
         private static readonly ILog log = LogManager.GetLogger(typeof(AbstractMeter));
 
         /// <summary>
-        /// Cached after the first GetMeterInfo call. It is never refreshed, so a reconnect to a
-        /// different meter keeps stale info.
+        /// Cached after the first GetMeterInfo call, and dropped on Connect, so a reconnect to a
+        /// different meter asks it again.
         /// </summary>
         protected MeterInfo meterInfo = null;
         protected AbstractConnection connection;
@@ -43,6 +43,7 @@ namespace TeldaLor.BLE_PcLink.Meter
 
         public bool Connect(string mac)
         {
+            meterInfo = null;
             return connection.ConnectMeter(mac);
         }
 

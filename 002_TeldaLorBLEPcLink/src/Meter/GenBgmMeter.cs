@@ -245,8 +245,10 @@ namespace TeldaLor.BLE_PcLink.Meter
                 recIndexLo = recIndex;
             }
 
-            // The userNo argument is overwritten, so records are always read as the current user.
-            userNo = MeterUserNo.CurrentUser;
+            // A single-user meter is read as the current user, as GetRecordAmount counts it; the
+            // meter is asked only when another slot is named.
+            if (userNo != MeterUserNo.CurrentUser && IsSingleUserMeter())
+                userNo = MeterUserNo.CurrentUser;
 
 
             // Commands 0x25 and 0x26 each return four data bytes (reply bytes 2-5); together they
@@ -417,9 +419,8 @@ namespace TeldaLor.BLE_PcLink.Meter
         /// </summary>
         public override void ClearAllRecords(MeterUserNo userNo)
         {
-            // Only a null meterInfo triggers identification here; an unidentified "0000" project
-            // number goes to the base clear.
-            if (meterInfo == null)
+            // A null meterInfo or the unidentified "0000" project number triggers identification.
+            if (meterInfo == null || meterInfo.ProjectNo == "0000")
                 meterInfo = GetMeterInfo();
 
             switch (this.meterInfo.ProjectNo)
@@ -494,7 +495,8 @@ namespace TeldaLor.BLE_PcLink.Meter
                 // Convert.ToByte throws OverflowException if the sum exceeds 255, which a BGUnit
                 // value above 1 can cause.
                 wCmd[2] = Convert.ToByte((r01H[2] & 0xFE) + (byte)sysFlag.BGUnit);
-                wCmd[3] = Convert.ToByte((wCmd[2] & 0xF7) + ((byte)sysFlag.TimeExpression << 3));
+                wCmd[2] = Convert.ToByte((wCmd[2] & 0xF7) + ((byte)sysFlag.TimeExpression << 3));
+                wCmd[3] = r01H[3];
                 wCmd[4] = r01H[4];
                 wCmd[5] = r01H[5];
                 wCmd[6] = 0xA3;
@@ -642,6 +644,7 @@ namespace TeldaLor.BLE_PcLink.Meter
             //parameter 1: range type
             //parameter 2: measured value unit,  0x00: unit of measured values are decimal, 0x01: unit of measured values are 1/10
             byte rangeType = 0x00, unitType = 0x01;
+            int rxTimeOut = connection.RxTimeoutInMs;
 
             try
             {
@@ -696,7 +699,6 @@ namespace TeldaLor.BLE_PcLink.Meter
                 yRangeCmd[5] = 0x00;
                 yRangeCmd[6] = 0xA3;
 
-                int rxTimeOut;
                 switch (this.meterInfo.ProjectNo)
                 {
                     // Model 4261 must switch to BGM mode for the range query and then back to MCU
@@ -770,7 +772,10 @@ namespace TeldaLor.BLE_PcLink.Meter
             catch
             {
                 if (this.meterInfo.ProjectNo == "4261")
+                {
                     SwitchMode(ModuleModeEnum.MCU);
+                    connection.RxTimeoutInMs = rxTimeOut;
+                }
 
                 return false;
             }

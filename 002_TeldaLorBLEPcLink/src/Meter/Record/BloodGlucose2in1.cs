@@ -76,8 +76,8 @@ namespace TeldaLor.BLE_PcLink.Meter.Record
             // Always glucose, because this meter's records carry no parameter2.
             this._bloodPara2 = BloodParameter2.Glucose;
 
-            // 0xFFFF and 0xFF are treated as no-reading markers before the range checks run.
-            if (glucose == 0xFFFF || glucose == 0xFF)
+            // 0xFFFF is treated as the no-reading marker before the range checks run.
+            if (glucose == 0xFFFF)
                 this._measuredStatus = BloodMeasuredStatus.Invalid;
             else if (glucose >= _SpecGlucoseLow && glucose <= _SpecGlucoseHigh) 
                 this._measuredStatus = BloodMeasuredStatus.Normal;
