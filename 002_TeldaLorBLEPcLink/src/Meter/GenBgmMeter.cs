@@ -710,7 +710,6 @@ namespace TeldaLor.BLE_PcLink.Meter
                             break;
 
                         //2.Send commands and paser results
-                        rxTimeOut = connection.RxTimeoutInMs;
                         // Timeout raised to 1200 ms for this query and restored afterwards.
                         connection.RxTimeoutInMs = 1200;
 
