@@ -1,5 +1,4 @@
 using System;
-using Teldalor = System.Delegate;
 using System.Collections.Generic;
 using System.Threading;
 using log4net;
@@ -43,7 +42,7 @@ namespace TeldaLor.BLE_PcLink.Meter
                 do
                 {
                     tmpRealtimeEventHandler = tableBGEventHandler;
-                    returnEvent valueEventHandler = (returnEvent)Teldalor.Combine(tmpRealtimeEventHandler, value);
+                    returnEvent valueEventHandler = (returnEvent)Delegate.Combine(tmpRealtimeEventHandler, value);
                     tableBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEvent>(
                         ref realtimeDataHandler, valueEventHandler, tmpRealtimeEventHandler);
                 } while (tableBGEventHandler != tmpRealtimeEventHandler);
@@ -58,7 +57,7 @@ namespace TeldaLor.BLE_PcLink.Meter
                 do
                 {
                     tmpRealtimeEventHandler = tmpBGEventHandler;
-                    returnEvent valueEventHandler = (returnEvent)Teldalor.Remove(tmpRealtimeEventHandler, value);
+                    returnEvent valueEventHandler = (returnEvent)Delegate.Remove(tmpRealtimeEventHandler, value);
                     tmpBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEvent>(
                         ref realtimeDataHandler, valueEventHandler, tmpRealtimeEventHandler);
                 } while (tmpBGEventHandler != tmpRealtimeEventHandler);
@@ -82,7 +81,7 @@ namespace TeldaLor.BLE_PcLink.Meter
                 do
                 {
                     tmpRealtimeEventHandler = tableBGEventHandler;
-                    returnEventIRWave valueEventHandler = (returnEventIRWave)Teldalor.Combine(tmpRealtimeEventHandler, value);
+                    returnEventIRWave valueEventHandler = (returnEventIRWave)Delegate.Combine(tmpRealtimeEventHandler, value);
                     tableBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEventIRWave>(
                         ref irWaveHandler, valueEventHandler, tmpRealtimeEventHandler);
                 } while (tableBGEventHandler != tmpRealtimeEventHandler);
@@ -95,7 +94,7 @@ namespace TeldaLor.BLE_PcLink.Meter
                 do
                 {
                     tmpRealtimeEventHandler = tmpBGEventHandler;
-                    returnEventIRWave valueEventHandler = (returnEventIRWave)Teldalor.Remove(tmpRealtimeEventHandler, value);
+                    returnEventIRWave valueEventHandler = (returnEventIRWave)Delegate.Remove(tmpRealtimeEventHandler, value);
                     tmpBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEventIRWave>(
                         ref irWaveHandler, valueEventHandler, tmpRealtimeEventHandler);
                 } while (tmpBGEventHandler != tmpRealtimeEventHandler);
@@ -118,7 +117,7 @@ namespace TeldaLor.BLE_PcLink.Meter
                 do
                 {
                     tmpRealtimeEventHandler = tableBGEventHandler;
-                    returnEventRWave valueEventHandler = (returnEventRWave)Teldalor.Combine(tmpRealtimeEventHandler, value);
+                    returnEventRWave valueEventHandler = (returnEventRWave)Delegate.Combine(tmpRealtimeEventHandler, value);
                     tableBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEventRWave>(
                         ref rWaveHandler, valueEventHandler, tmpRealtimeEventHandler);
                 } while (tableBGEventHandler != tmpRealtimeEventHandler);
@@ -131,7 +130,7 @@ namespace TeldaLor.BLE_PcLink.Meter
                 do
                 {
                     tmpRealtimeEventHandler = tmpBGEventHandler;
-                    returnEventRWave valueEventHandler = (returnEventRWave)Teldalor.Remove(tmpRealtimeEventHandler, value);
+                    returnEventRWave valueEventHandler = (returnEventRWave)Delegate.Remove(tmpRealtimeEventHandler, value);
                     tmpBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEventRWave>(
                         ref rWaveHandler, valueEventHandler, tmpRealtimeEventHandler);
                 } while (tmpBGEventHandler != tmpRealtimeEventHandler);
