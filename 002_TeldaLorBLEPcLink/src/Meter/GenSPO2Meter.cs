@@ -37,30 +37,30 @@ namespace TeldaLor.BLE_PcLink.Meter
         {
             add
             {
-                returnEvent tmpRealtimeEventHandler;
-                returnEvent tableBGEventHandler = realtimeDataHandler;
+                returnEvent expectedHandler;
+                returnEvent currentHandler = realtimeDataHandler;
                 do
                 {
-                    tmpRealtimeEventHandler = tableBGEventHandler;
-                    returnEvent valueEventHandler = (returnEvent)Delegate.Combine(tmpRealtimeEventHandler, value);
-                    tableBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEvent>(
-                        ref realtimeDataHandler, valueEventHandler, tmpRealtimeEventHandler);
-                } while (tableBGEventHandler != tmpRealtimeEventHandler);
+                    expectedHandler = currentHandler;
+                    returnEvent newHandler = (returnEvent)Delegate.Combine(expectedHandler, value);
+                    currentHandler = System.Threading.Interlocked.CompareExchange<returnEvent>(
+                        ref realtimeDataHandler, newHandler, expectedHandler);
+                } while (currentHandler != expectedHandler);
             }
 
             // Removal uses the same retry loop, so a concurrent add or remove is never
             // overwritten.
             remove
             {
-                returnEvent tmpRealtimeEventHandler;
-                returnEvent tmpBGEventHandler = realtimeDataHandler;
+                returnEvent expectedHandler;
+                returnEvent currentHandler = realtimeDataHandler;
                 do
                 {
-                    tmpRealtimeEventHandler = tmpBGEventHandler;
-                    returnEvent valueEventHandler = (returnEvent)Delegate.Remove(tmpRealtimeEventHandler, value);
-                    tmpBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEvent>(
-                        ref realtimeDataHandler, valueEventHandler, tmpRealtimeEventHandler);
-                } while (tmpBGEventHandler != tmpRealtimeEventHandler);
+                    expectedHandler = currentHandler;
+                    returnEvent newHandler = (returnEvent)Delegate.Remove(expectedHandler, value);
+                    currentHandler = System.Threading.Interlocked.CompareExchange<returnEvent>(
+                        ref realtimeDataHandler, newHandler, expectedHandler);
+                } while (currentHandler != expectedHandler);
             }
         }
 
@@ -76,28 +76,28 @@ namespace TeldaLor.BLE_PcLink.Meter
         {
             add
             {
-                returnEventIRWave tmpRealtimeEventHandler;
-                returnEventIRWave tableBGEventHandler = irWaveHandler;
+                returnEventIRWave expectedHandler;
+                returnEventIRWave currentHandler = irWaveHandler;
                 do
                 {
-                    tmpRealtimeEventHandler = tableBGEventHandler;
-                    returnEventIRWave valueEventHandler = (returnEventIRWave)Delegate.Combine(tmpRealtimeEventHandler, value);
-                    tableBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEventIRWave>(
-                        ref irWaveHandler, valueEventHandler, tmpRealtimeEventHandler);
-                } while (tableBGEventHandler != tmpRealtimeEventHandler);
+                    expectedHandler = currentHandler;
+                    returnEventIRWave newHandler = (returnEventIRWave)Delegate.Combine(expectedHandler, value);
+                    currentHandler = System.Threading.Interlocked.CompareExchange<returnEventIRWave>(
+                        ref irWaveHandler, newHandler, expectedHandler);
+                } while (currentHandler != expectedHandler);
             }
 
             remove
             {
-                returnEventIRWave tmpRealtimeEventHandler;
-                returnEventIRWave tmpBGEventHandler = irWaveHandler;
+                returnEventIRWave expectedHandler;
+                returnEventIRWave currentHandler = irWaveHandler;
                 do
                 {
-                    tmpRealtimeEventHandler = tmpBGEventHandler;
-                    returnEventIRWave valueEventHandler = (returnEventIRWave)Delegate.Remove(tmpRealtimeEventHandler, value);
-                    tmpBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEventIRWave>(
-                        ref irWaveHandler, valueEventHandler, tmpRealtimeEventHandler);
-                } while (tmpBGEventHandler != tmpRealtimeEventHandler);
+                    expectedHandler = currentHandler;
+                    returnEventIRWave newHandler = (returnEventIRWave)Delegate.Remove(expectedHandler, value);
+                    currentHandler = System.Threading.Interlocked.CompareExchange<returnEventIRWave>(
+                        ref irWaveHandler, newHandler, expectedHandler);
+                } while (currentHandler != expectedHandler);
             }
         }
 
@@ -112,28 +112,28 @@ namespace TeldaLor.BLE_PcLink.Meter
         {
             add
             {
-                returnEventRWave tmpRealtimeEventHandler;
-                returnEventRWave tableBGEventHandler = rWaveHandler;
+                returnEventRWave expectedHandler;
+                returnEventRWave currentHandler = rWaveHandler;
                 do
                 {
-                    tmpRealtimeEventHandler = tableBGEventHandler;
-                    returnEventRWave valueEventHandler = (returnEventRWave)Delegate.Combine(tmpRealtimeEventHandler, value);
-                    tableBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEventRWave>(
-                        ref rWaveHandler, valueEventHandler, tmpRealtimeEventHandler);
-                } while (tableBGEventHandler != tmpRealtimeEventHandler);
+                    expectedHandler = currentHandler;
+                    returnEventRWave newHandler = (returnEventRWave)Delegate.Combine(expectedHandler, value);
+                    currentHandler = System.Threading.Interlocked.CompareExchange<returnEventRWave>(
+                        ref rWaveHandler, newHandler, expectedHandler);
+                } while (currentHandler != expectedHandler);
             }
 
             remove
             {
-                returnEventRWave tmpRealtimeEventHandler;
-                returnEventRWave tmpBGEventHandler = rWaveHandler;
+                returnEventRWave expectedHandler;
+                returnEventRWave currentHandler = rWaveHandler;
                 do
                 {
-                    tmpRealtimeEventHandler = tmpBGEventHandler;
-                    returnEventRWave valueEventHandler = (returnEventRWave)Delegate.Remove(tmpRealtimeEventHandler, value);
-                    tmpBGEventHandler = System.Threading.Interlocked.CompareExchange<returnEventRWave>(
-                        ref rWaveHandler, valueEventHandler, tmpRealtimeEventHandler);
-                } while (tmpBGEventHandler != tmpRealtimeEventHandler);
+                    expectedHandler = currentHandler;
+                    returnEventRWave newHandler = (returnEventRWave)Delegate.Remove(expectedHandler, value);
+                    currentHandler = System.Threading.Interlocked.CompareExchange<returnEventRWave>(
+                        ref rWaveHandler, newHandler, expectedHandler);
+                } while (currentHandler != expectedHandler);
             }
         }
 
