@@ -123,29 +123,25 @@ namespace TeldaLor.BLE_PcLink.Connection
             throw lastException;
         }
         /// <summary>
-        /// Retrieve meter information (VID/PID/Release version)
+        /// Retrieve meter information (project number/sub-model/user number)
         /// </summary>
         /// <returns>MeterInfo</returns>
         public MeterInfo GetMeterInfo()
         {
             try
             {
-                MeterInfo meterInfo;
-                
                 byte[] cmd = new byte[] { 0x51, 0x24, 0x00, 0x00, 0x00, 0x00, 0xA3 };
                 // The reply is expected to be 8 bytes, including its trailing checksum byte.
                 byte[] returnCmd = this.SendAndReceive(cmd, 8);
 
-                // VID is built from bytes 3 then 2 as hex pairs, so byte 3 = 0x12 and byte 2 =
-                // 0x34 give "1234".
-                string VID = string.Format("{0:X2}", returnCmd[3]) + string.Format("{0:X2}", returnCmd[2]);
-                // PID is one character offset from 0x40, so a value of 1 gives "A".
-                string PID = ((char)(0x40 + returnCmd[4])).ToString();
-                int Version = returnCmd[5];
+                // The project number is built from bytes 3 then 2 as hex pairs, so byte 3 = 0x12
+                // and byte 2 = 0x34 give "1234".
+                string projectNo = string.Format("{0:X2}", returnCmd[3]) + string.Format("{0:X2}", returnCmd[2]);
+                // The sub-model is one character offset from 0x40, so a value of 1 gives "A".
+                string subModel = ((char)(0x40 + returnCmd[4])).ToString();
+                int userNumber = returnCmd[5];
 
-                meterInfo = new MeterInfo(VID, PID, Version);
-                
-                return meterInfo;
+                return new MeterInfo(projectNo, subModel, userNumber);
 
             }
             catch (Exception e)

@@ -53,7 +53,8 @@ namespace TeldaLor.BLE_PcLink.Meter
         }
 
         /// <summary>
-        /// The ID is bytes 3 and 2 as hex, high byte first. For example, 0x12 and 0x34 give "3412".
+        /// The project number is bytes 3 and 2 as hex, high byte first. For example, 0x12 and 0x34
+        /// give "3412".
         /// </summary>
         public virtual MeterInfo GetMeterInfo()
         {
@@ -63,11 +64,11 @@ namespace TeldaLor.BLE_PcLink.Meter
                 {
                     var rx24Cmd = connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x24, (byte)0, (byte)0, (byte)0, (byte)0, (byte)0xa3 }, 8);
                   
-                    string IdNumber = string.Format("{0:X2}", rx24Cmd[3]) + string.Format("{0:X2}", rx24Cmd[2]);
-                    // The probe type is offset from '@'. For example, a value of 1 gives "A".
-                    string ProbeType = "" + (char)(64 + rx24Cmd[4]);
-                    Int32 cs = (int)rx24Cmd[5];
-                    meterInfo = new MeterInfo(IdNumber, ProbeType, cs);
+                    string projectNo = string.Format("{0:X2}", rx24Cmd[3]) + string.Format("{0:X2}", rx24Cmd[2]);
+                    // The sub-model is offset from '@'. For example, a value of 1 gives "A".
+                    string subModel = "" + (char)(64 + rx24Cmd[4]);
+                    Int32 userNumber = rx24Cmd[5];
+                    meterInfo = new MeterInfo(projectNo, subModel, userNumber);
                     log.Debug(meterInfo);
                 }
                 return meterInfo;
