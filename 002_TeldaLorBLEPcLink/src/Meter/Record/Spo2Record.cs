@@ -37,11 +37,9 @@ namespace TeldaLor.BLE_PcLink.Meter.Record
             int month = (DataBytes[0] >> 5) + ((DataBytes[1] & 0x01) << 3);
             int year = (DataBytes[1] >> 1) + 2000;
 
-            // The low six bits of byte 2 are passed to DateTime as minutes, despite the local
-            // name.
-            int second = DataBytes[2] & 0x3F;
+            int minute = DataBytes[2] & 0x3F;
             int hour = DataBytes[3] & 0x1F;
-            this.measureDateTime = new DateTime(year, month, day, hour, second, 0);
+            this.measureDateTime = new DateTime(year, month, day, hour, minute, 0);
 
             this.spo2Value = DataBytes[5] * 256 + DataBytes[4];
             this.pulse = DataBytes[7];
