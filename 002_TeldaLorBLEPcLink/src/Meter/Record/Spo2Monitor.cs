@@ -44,8 +44,8 @@ namespace TeldaLor.BLE_PcLink.Meter.Record
 
              // SpO2 is taken from one byte here, while GetRealTimeRecord reads it across two
              // bytes.
-             spo2Value = Convert.ToInt32(DataBytes[2]);
-             pulse = Convert.ToInt32(DataBytes[4]);
+             spo2Value = DataBytes[2];
+             pulse = DataBytes[4];
 
         }
 

@@ -31,11 +31,7 @@ namespace TeldaLor.BLE_PcLink.Meter.Record
         }
         private static int shift_L(int shift, int count)
         {
-            int intWave;
-
-            intWave = shift << count;
-
-            return intWave;
+            return shift << count;
         }
     }
 }
