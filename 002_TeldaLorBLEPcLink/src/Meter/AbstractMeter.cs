@@ -62,7 +62,7 @@ namespace TeldaLor.BLE_PcLink.Meter
             {
                 if (meterInfo == null)
                 {
-                    var rx24Cmd = connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x24, (byte)0, (byte)0, (byte)0, (byte)0, (byte)0xa3 }, 8);
+                    var rx24Cmd = connection.SendAndReceive(new byte[] { 0x51, 0x24, 0, 0, 0, 0, 0xa3 }, 8);
                   
                     string projectNo = string.Format("{0:X2}", rx24Cmd[3]) + string.Format("{0:X2}", rx24Cmd[2]);
                     // The sub-model is offset from '@'. For example, a value of 1 gives "A".
@@ -83,13 +83,13 @@ namespace TeldaLor.BLE_PcLink.Meter
         {
             try
             {
-                var rx29Cmd = connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x29, (byte)0, (byte)0, (byte)0, (byte)0, (byte)0xa3 }, 8);
+                var rx29Cmd = connection.SendAndReceive(new byte[] { 0x51, 0x29, 0, 0, 0, 0, 0xa3 }, 8);
 
                 // Packed date. Bits 0-4 of byte 2 hold the day. Bits 5-7 of byte 2 are the low
                 // three bits of the month, and bit 0 of byte 3 is its fourth bit. Bits 1-7 of byte
                 // 3 hold the year minus 2000. For example, 0x6F,0x30 gives 2024-03-15.
-                int day = rx29Cmd[2] & (byte)0x1f;
-                int month = (rx29Cmd[2] >> 5) + ((rx29Cmd[3] & (byte)0x01) << 3);
+                int day = rx29Cmd[2] & 0x1f;
+                int month = (rx29Cmd[2] >> 5) + ((rx29Cmd[3] & 0x01) << 3);
                 int year = (rx29Cmd[3] >> 1) + 2000;
 
                 int firmwareRev = rx29Cmd[5];
@@ -110,16 +110,16 @@ namespace TeldaLor.BLE_PcLink.Meter
         {
             try
             {
-                var rx23Cmd = connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x23, (byte)0, (byte)0, (byte)0, (byte)0, (byte)0xa3 }, 8);
+                var rx23Cmd = connection.SendAndReceive(new byte[] { 0x51, 0x23, 0, 0, 0, 0, 0xa3 }, 8);
                 
-                int day = rx23Cmd[2] & (byte)0x1f;
-                int month = (rx23Cmd[2] >> 5) + ((rx23Cmd[3] & (byte)0x01) << 3);
+                int day = rx23Cmd[2] & 0x1f;
+                int month = (rx23Cmd[2] >> 5) + ((rx23Cmd[3] & 0x01) << 3);
                 int year = (rx23Cmd[3] >> 1) + 2000;
 
                 // Only the minute and hour are sent, so seconds are always 0. An out-of-range
                 // field makes the DateTime constructor throw.
-                int minute = rx23Cmd[4] & (byte)0x3f;
-                int hour = rx23Cmd[5] & (byte)0x1f;
+                int minute = rx23Cmd[4] & 0x3f;
+                int hour = rx23Cmd[5] & 0x1f;
 
                 DateTime dateTime = new DateTime(year, month, day, hour, minute, 0);
 
@@ -146,15 +146,15 @@ namespace TeldaLor.BLE_PcLink.Meter
                 int minute = dateTime.Minute;
 
                 byte[] setTimeCmd = new byte[7];
-                setTimeCmd[0] = (byte)0x51;
-                setTimeCmd[1] = (byte)0x33;
+                setTimeCmd[0] = 0x51;
+                setTimeCmd[1] = 0x33;
                 // This is the inverse of the GetDateTime packing, so years must fall in
                 // 2000..2127. Adding day rather than OR-ing it relies on day being below 32.
                 setTimeCmd[2] = (byte)(((month & 7) << 5) + day);
                 setTimeCmd[3] = (byte)((((year - 2000) << 1) + (month >> 3)));
                 setTimeCmd[4] = (byte)minute;
                 setTimeCmd[5] = (byte)hour;
-                setTimeCmd[6] = (byte)0xa3;
+                setTimeCmd[6] = 0xa3;
 
                 connection.SendAndReceive(setTimeCmd, 8);
             }
@@ -173,7 +173,7 @@ namespace TeldaLor.BLE_PcLink.Meter
             }
             try
             {
-                byte[] sendCmd = new byte[] { (byte)0x51, (byte)0x2b, (byte)0, (byte)0, (byte)0, (byte)0, (byte)0xa3 };
+                byte[] sendCmd = new byte[] { 0x51, 0x2b, 0, 0, 0, 0, 0xa3 };
 
                 sendCmd[2] = (byte) userNo;
 
@@ -232,7 +232,7 @@ namespace TeldaLor.BLE_PcLink.Meter
             {
                 // The final argument differs from the other calls, presumably limiting retries,
                 // because the meter may drop the link before it answers.
-                connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x50, (byte)0, (byte)0, (byte)0, (byte)0, (byte)0xa3 }, 8,1);
+                connection.SendAndReceive(new byte[] { 0x51, 0x50, 0, 0, 0, 0, 0xa3 }, 8,1);
                 return true;
             }
             catch (Exception ex)
@@ -252,16 +252,16 @@ namespace TeldaLor.BLE_PcLink.Meter
                 {
                     if (meterInfo == null)
                     {
-                        connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x52, (byte)0x00, (byte)0x00, (byte)0x00, (byte)0x00, (byte)0xa3 }, 8);
+                        connection.SendAndReceive(new byte[] { 0x51, 0x52, 0x00, 0x00, 0x00, 0x00, 0xa3 }, 8);
                     }
                     else
                     {
-                        connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x52, (byte)0x00, (byte)0x00, (byte)0x00, (byte)0x00, (byte)0xa3 }, 8);
+                        connection.SendAndReceive(new byte[] { 0x51, 0x52, 0x00, 0x00, 0x00, 0x00, 0xa3 }, 8);
                     }
                 }
                 else
                 {
-                    connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x52, (byte)userNo, (byte)0x00, (byte)0x00, (byte)0x00, (byte)0xa3 }, 8);
+                    connection.SendAndReceive(new byte[] { 0x51, 0x52, (byte)userNo, 0x00, 0x00, 0x00, 0xa3 }, 8);
                 }
             }
             catch (Exception ex)
@@ -276,8 +276,8 @@ namespace TeldaLor.BLE_PcLink.Meter
             {
                 // The serial is built from two 4-byte replies, with the opcode 0x28 half first and
                 // each half's bytes reversed, giving 16 lowercase hex digits.
-                var rx27Cmd = connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x27, (byte)0, (byte)0, (byte)0,(byte)0 , (byte)0xa3 }, 8);
-                var rx28Cmd = connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x28, (byte)0, (byte)0, (byte)0, (byte)0, (byte)0xa3 }, 8);
+                var rx27Cmd = connection.SendAndReceive(new byte[] { 0x51, 0x27, 0, 0, 0, 0, 0xa3 }, 8);
+                var rx28Cmd = connection.SendAndReceive(new byte[] { 0x51, 0x28, 0, 0, 0, 0, 0xa3 }, 8);
 
                 StringBuilder SnStr = new StringBuilder();
                 SnStr.Append(string.Format("{0:x2}",rx28Cmd[5]));

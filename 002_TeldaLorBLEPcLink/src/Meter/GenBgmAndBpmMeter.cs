@@ -27,8 +27,8 @@ namespace TeldaLor.BLE_PcLink.Meter
             // result as always splitting for indexes up to 65535.
             if (recIndex > 255)
             {
-                lowByte = (Int32)(recIndex & (Int32)(0x000000ff));
-                hiByte = (Int32)(recIndex >> 8);
+                lowByte = recIndex & 0x000000ff;
+                hiByte = recIndex >> 8;
             }
             else
             {
@@ -42,8 +42,8 @@ namespace TeldaLor.BLE_PcLink.Meter
 
             // Each record spans two replies, 0x25 and 0x26, and their payloads are joined into 8
             // bytes in request order.
-            byte[] rx25Cmd = connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x25, (byte)lowByte, (byte)hiByte, (byte)0, (byte)userNo, (byte)0xa3 }, 8);
-            byte[] rx26Cmd = connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x26, (byte)lowByte, (byte)hiByte, (byte)0, (byte)userNo, (byte)0xa3 }, 8);
+            byte[] rx25Cmd = connection.SendAndReceive(new byte[] { 0x51, 0x25, (byte)lowByte, (byte)hiByte, 0, (byte)userNo, 0xa3 }, 8);
+            byte[] rx26Cmd = connection.SendAndReceive(new byte[] { 0x51, 0x26, (byte)lowByte, (byte)hiByte, 0, (byte)userNo, 0xa3 }, 8);
 
             byte[] combineRx25Rx26 = new byte[8];
             combineRx25Rx26[0] = rx25Cmd[2];

@@ -751,8 +751,8 @@ namespace TeldaLor.BLE_PcLink.Meter
 
                                 // Glucose and CHOL ranges come in units of 10, e.g. bytes 2 and 60
                                 // give a 20-600 range.
-                                if ((int)bloodType == (int)BloodParameter2.Glucose ||
-                                     (int)bloodType == (int)BloodParameter2.CHOL)
+                                if (bloodType == BloodParameter2.Glucose ||
+                                     bloodType == BloodParameter2.CHOL)
                                 {
                                     lowValue = lowValue * 10;
                                     HighValue = HighValue * 10;

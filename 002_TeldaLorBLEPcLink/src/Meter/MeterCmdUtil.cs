@@ -78,14 +78,14 @@ namespace TeldaLor.BLE_PcLink.Meter
         /// </summary>
         public static Boolean IsReceiveCorrectRx54Cmd(byte[] rx54Cmd)
         {
-            if (rx54Cmd.Length >= 8 && rx54Cmd[0] == (byte)0x51
-                                    && rx54Cmd[1] == (byte)0x54
-                                    && rx54Cmd[2] == (byte)0x00
-                                    && rx54Cmd[3] == (byte)0x00
-                                    && rx54Cmd[4] == (byte)0x00
-                                    && rx54Cmd[5] == (byte)0x00
-                                    && rx54Cmd[6] == (byte)0xA5
-                                    && rx54Cmd[7] == (byte)0x4A)
+            if (rx54Cmd.Length >= 8 && rx54Cmd[0] == 0x51
+                                    && rx54Cmd[1] == 0x54
+                                    && rx54Cmd[2] == 0x00
+                                    && rx54Cmd[3] == 0x00
+                                    && rx54Cmd[4] == 0x00
+                                    && rx54Cmd[5] == 0x00
+                                    && rx54Cmd[6] == 0xA5
+                                    && rx54Cmd[7] == 0x4A)
             {
                 return true;
             }

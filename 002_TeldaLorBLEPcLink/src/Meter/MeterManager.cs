@@ -35,7 +35,7 @@ namespace TeldaLor.BLE_PcLink.Meter
                     {
                         // The SPO2 meter is sent opcode 0x47 right after it is created, and any
                         // failure is swallowed so that creation still succeeds.
-                        connection.SendAndReceive(new byte[] { (byte)0x51, (byte)0x47, (byte)0x00, (byte)0x00, (byte)0x00, (byte)0x00, (byte)0xa3 }, 8);
+                        connection.SendAndReceive(new byte[] { 0x51, 0x47, 0x00, 0x00, 0x00, 0x00, 0xa3 }, 8);
                     }
                     catch (Exception)
                     {
