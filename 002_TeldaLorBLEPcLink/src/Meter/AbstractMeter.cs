@@ -95,9 +95,7 @@ namespace TeldaLor.BLE_PcLink.Meter
                 int firmwareRev = rx29Cmd[5];
                 int maskRev = rx29Cmd[4];
                 
-                FirmwareInfo ret = new FirmwareInfo(string.Format("{0:D4}", year), string.Format("{0:D2}", month), string.Format("{0:D2}", day),maskRev, firmwareRev);
-
-                return ret;
+                return new FirmwareInfo(string.Format("{0:D4}", year), string.Format("{0:D2}", month), string.Format("{0:D2}", day),maskRev, firmwareRev);
             }
             catch (Exception ex)
             {
