@@ -184,7 +184,7 @@ Public Class UC_Meter
             cb_Conway.SelectedValue = 2
 
             '衛署據一-028  2020.04.08  Add
-            LoadLocalComPoer_BLE(PublicFunction.dr_Now_UserProfile("MeterBLEMAC").ToString())
+            LoadLocalComPort_BLE(PublicFunction.dr_Now_UserProfile("MeterBLEMAC").ToString())
             cb_Conway_select_Event()
         Else
             cb_Conway.SelectedValue = 1
@@ -201,7 +201,7 @@ Public Class UC_Meter
     End Sub
 
     '20.04.08  Add
-    Private Sub LoadLocalComPoer_BLE(ByVal BLE_MAC As String)
+    Private Sub LoadLocalComPort_BLE(ByVal BLE_MAC As String)
         cb_comport.DataSource = Nothing
 
         cb_comport.Items.Clear()
@@ -370,7 +370,7 @@ Public Class UC_Meter
     Private Sub cb_Conway_select_Event()
         '20.06.18  Add
         If CInt(cb_Conway.SelectedValue) = 2 Then '藍芽
-            LoadLocalComPoer_BLE(PublicFunction.dr_Now_UserProfile("MeterBLEMAC").ToString())
+            LoadLocalComPort_BLE(PublicFunction.dr_Now_UserProfile("MeterBLEMAC").ToString())
 
             ' SelectedValue is Nothing when the list is empty.
             If Not cb_comport.SelectedValue Is Nothing Then
